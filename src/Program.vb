@@ -377,7 +377,6 @@ Module Program
     Public Function ConnectToElastic()
         Try
             Dim idxName As String = "filebeat-7.12.0"
-            Dim ElasticServer As String = "http://10.1.101.29:9200"
             Eclient = New ElasticSearchClient(ElasticServer, idxName)
             Dim fbeat As New filebeat
             fbeat.timestamp = DateTime.Now
