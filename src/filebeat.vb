@@ -46,7 +46,7 @@ Public Class filebeat
     <PropertyName("event.action")>
     Public Property EventAction As String
 
-    <PropertyName("event.Module")>
+    <PropertyName("event.module")>
     Public Property EventModule As String = "cisco"
 
     <PropertyName("event.original")>
@@ -109,7 +109,7 @@ Public Class filebeat
     <PropertyName("destination.geo.country_iso_code")>
     Public Property DestinationGeoCountryISOCode As String
 
-    <PropertyName("destination.geo.countru_name")>
+    <PropertyName("destination.geo.country_name")>
     Public Property DestinationGeoCountryName As String
 
     <PropertyName("network.direction")>
