@@ -37,7 +37,7 @@ Public Class ElasticSearchClient
             settings.DefaultIndex(_IndexName)
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub

@@ -56,8 +56,8 @@ Module Program
                         End If
                     End While
                 End Using
-                ' This sends the final partial batch. The Eclient check is needed because
-                ' InitelasticConnection only logs construction errors and leaves Eclient unset.
+                ' This sends the final partial batch. InitelasticConnection rethrows construction
+                ' errors, so Main has already stopped when Eclient is unset.
                 If FilebeatEvents.Count > 0 AndAlso IsNothing(Eclient) = False Then
                     Dim lastResponse As BulkResponse = Eclient.EClient.IndexMany(FilebeatEvents.ToArray())
                     If IsNothing(lastResponse) = False Then
@@ -347,14 +347,14 @@ Module Program
     ''' <summary>
     ''' Text before the first "&lt;" is discarded, then the digits between "&lt;" and "&gt;" are
     ''' returned, e.g. "&lt;134&gt;" gives "134". It returns Nothing when there is no "&lt;" or the
-    ''' "&gt;" lies past position 5, and facility and severity then default to 0.
+    ''' "&gt;" is missing or lies past position 5, and facility and severity then default to 0.
     ''' </summary>
     Public Function getPriFac(inevent As String) As String
         Dim firstGreater As Integer = InStr(inevent, "<")
         If firstGreater >= 1 Then
             inevent = inevent.Remove(0, firstGreater - 1)
             Dim firstless As Integer = InStr(inevent, ">")
-            If firstless < 6 Then
+            If firstless > 0 AndAlso firstless < 6 Then
                 Dim ret As String = Left(inevent, firstless - 1)
                 ret = Right(ret, Len(ret) - 1)
                 Return ret
@@ -368,6 +368,7 @@ Module Program
             Eclient = New ElasticSearchClient(ElasticServer, idxName)
         Catch ex As Exception
             Console.WriteLine("Error in InitelasticConnection " & ex.Message.ToString)
+            Throw
         End Try
     End Sub
     ''' <summary>

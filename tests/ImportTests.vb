@@ -65,6 +65,7 @@ Public Class ImportTests
         Assert.Equal("203.0.113.5", first("source.ip").ToString())
         Assert.Equal(443, first("destination.port").GetValue(Of Integer)())
         Assert.Equal("106023", first("cisco.ftd.message_id").ToString())
+        Assert.Equal("cisco", first("event.module").ToString())
         Assert.Equal("icmp", JsonNode.Parse(docs(1))("network.transport").ToString())
     End Sub
 
@@ -86,6 +87,7 @@ Public Class ImportTests
         Dim output = RunImporter("http://127.0.0.1:" & FreePort(), WriteLog(3))
         Assert.Contains("Failed to index", output)
         Assert.Contains("Imported 3", output)
+        Assert.Contains("Error in InitelasticConnection Invalid URI", RunImporter("not-a-url", WriteLog(3)))
     End Sub
 
     <Fact>
