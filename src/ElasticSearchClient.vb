@@ -12,8 +12,8 @@ Public Class ElasticSearchClient
 
             _Alias = AliasName
 
-            Dim Anode = New Uri(URL)
-            Dim settings = New ConnectionSettings(Anode)
+            Dim Node = New Uri(URL)
+            Dim settings = New ConnectionSettings(Node)
 
             settings.DisableDirectStreaming()
             settings.PrettyJson()
@@ -23,9 +23,9 @@ Public Class ElasticSearchClient
             ' When the alias already exists, the index behind it is reused and no new index is
             ' created.
             If EClient.Indices.Exists(_Alias).Exists Then
-                Dim WCurrentIndex = EClient.GetIndicesPointingToAlias(_Alias)
+                Dim CurrentIndices = EClient.GetIndicesPointingToAlias(_Alias)
                 ' If the alias points at several indices, only the first one returned is used.
-                _IndexName = WCurrentIndex.First.ToString
+                _IndexName = CurrentIndices.First.ToString
             Else
                 ' Month and day are not zero-padded, so day 5 gives "-5" rather than "-05".
                 _IndexName = _Alias & "-" & DateTime.Now.Year & "-" & DateTime.Now.Month & "-" & DateTime.Now.Day

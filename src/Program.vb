@@ -14,8 +14,8 @@ Module Program
             Console.WriteLine("Starting Elastic Importer")
             ' GetCommandLineArgs includes the executable path at index 0, so more than 2 entries
             ' means the server URL and the log file path were both given.
-            Dim ArgsLenght As Integer = Environment.GetCommandLineArgs.Count()
-            If ArgsLenght > 2 Then
+            Dim ArgsLength As Integer = Environment.GetCommandLineArgs.Count()
+            If ArgsLength > 2 Then
                 Console.WriteLine("Starting importing logfile")
                 ElasticServer = Environment.GetCommandLineArgs(1)
                 Logfile = Environment.GetCommandLineArgs(2)
@@ -115,7 +115,7 @@ Module Program
                     ' protocol, 4 and 6 = "iface:address/port", and the rule name at 9, or at 13
                     ' for ICMP. A missing token throws, and the catch drops the line.
                     Dim rawparts = Split(RawEvent, " ")
-                    ret.CiscoFTDMessageID = getMesasgeID(rawparts(0))
+                    ret.CiscoFTDMessageID = getMessageID(rawparts(0))
                     ret.CiscoFTDSourceInterface = getInterface(rawparts(4))
                     ret.CiscoFTDDestinationInterface = getInterface(rawparts(6))
                     ret.SourceIP = getIPAddress(rawparts(4))
@@ -292,9 +292,9 @@ Module Program
     Public Function getPort(EventLine As String) As String
         Dim ret As String = ""
         Try
-            Dim Colon As Integer = InStr(EventLine, "/")
-            If Colon > 0 Then
-                ret = EventLine.Remove(0, Colon)
+            Dim Slash As Integer = InStr(EventLine, "/")
+            If Slash > 0 Then
+                ret = EventLine.Remove(0, Slash)
             Else
                 ret = "0"
             End If
@@ -303,7 +303,7 @@ Module Program
 
         End Try
     End Function
-    Public Function getMesasgeID(EventLine As String) As String
+    Public Function getMessageID(EventLine As String) As String
         Try
             ' Right 7, then Left 6, turns "FTD-6-302020:" into "302020". This relies on a 6-digit
             ' ID followed by exactly one trailing character.
@@ -333,11 +333,11 @@ Module Program
     ''' characters. Otherwise it returns Nothing.
     ''' </summary>
     Public Function removePriFac(inevent As String) As String
-        Dim firstGreater As Integer = InStr(inevent, "<")
-        If firstGreater = 1 Then
-            Dim firstless As Integer = InStr(inevent, ">")
-            If firstless < 6 Then
-                inevent = inevent.Remove(firstGreater - 1, firstless)
+        Dim firstLess As Integer = InStr(inevent, "<")
+        If firstLess = 1 Then
+            Dim firstGreater As Integer = InStr(inevent, ">")
+            If firstGreater < 6 Then
+                inevent = inevent.Remove(firstLess - 1, firstGreater)
                 Return inevent
             End If
 
@@ -350,12 +350,12 @@ Module Program
     ''' "&gt;" is missing or lies past position 5, and facility and severity then default to 0.
     ''' </summary>
     Public Function getPriFac(inevent As String) As String
-        Dim firstGreater As Integer = InStr(inevent, "<")
-        If firstGreater >= 1 Then
-            inevent = inevent.Remove(0, firstGreater - 1)
-            Dim firstless As Integer = InStr(inevent, ">")
-            If firstless > 0 AndAlso firstless < 6 Then
-                Dim ret As String = Left(inevent, firstless - 1)
+        Dim firstLess As Integer = InStr(inevent, "<")
+        If firstLess >= 1 Then
+            inevent = inevent.Remove(0, firstLess - 1)
+            Dim firstGreater As Integer = InStr(inevent, ">")
+            If firstGreater > 0 AndAlso firstGreater < 6 Then
+                Dim ret As String = Left(inevent, firstGreater - 1)
                 ret = Right(ret, Len(ret) - 1)
                 Return ret
             End If
