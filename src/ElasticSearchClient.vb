@@ -25,7 +25,7 @@ Public Class ElasticSearchClient
             If EClient.Indices.Exists(_Alias).Exists Then
                 Dim CurrentIndices = EClient.GetIndicesPointingToAlias(_Alias)
                 ' If the alias points at several indices, only the first one returned is used.
-                _IndexName = CurrentIndices.First.ToString
+                _IndexName = CurrentIndices.First
             Else
                 ' Month and day are not zero-padded, so day 5 gives "-5" rather than "-05".
                 _IndexName = _Alias & "-" & DateTime.Now.Year & "-" & DateTime.Now.Month & "-" & DateTime.Now.Day

@@ -76,7 +76,7 @@ Module Program
         Catch ex As Exception
             ' Any exception here, including one from a bulk call, ends the whole import. Lines
             ' after that point are not read.
-            Console.WriteLine("Error in Main " & ex.Message.ToString)
+            Console.WriteLine("Error in Main " & ex.Message)
         End Try
     End Sub
     Public Function ConvertToFilebeat(EventLine As String) As filebeat
@@ -205,7 +205,6 @@ Module Program
     ''' - 128 = 6 severity. A non-numeric PRI falls into the catch, which yields 0.
     ''' </summary>
     Public Function getSeverityByPri(Pri As String) As Integer
-        Dim ret As Integer = 0
         Dim pn As Integer = 0
         Dim fc As Integer = 0
         Dim sv As Integer = 0
@@ -229,7 +228,6 @@ Module Program
         End Try
     End Function
     Public Function getFacilityByPri(Pri As String) As Integer
-        Dim ret As Integer = 0
         Dim pn As Integer = 0
         Dim fc As Integer = 0
         Dim sv As Integer = 0
@@ -367,7 +365,7 @@ Module Program
             Dim idxName As String = "filebeat-7.12.0"
             Eclient = New ElasticSearchClient(ElasticServer, idxName)
         Catch ex As Exception
-            Console.WriteLine("Error in InitelasticConnection " & ex.Message.ToString)
+            Console.WriteLine("Error in InitelasticConnection " & ex.Message)
             Throw
         End Try
     End Sub
@@ -398,7 +396,7 @@ Module Program
 
             Eclient.EClient.IndexDocument(fbeat)
         Catch ex As Exception
-            Console.WriteLine("Failed to Connect to Elastic Cluster " & ex.Message.ToString)
+            Console.WriteLine("Failed to Connect to Elastic Cluster " & ex.Message)
         End Try
         Return Nothing
     End Function
