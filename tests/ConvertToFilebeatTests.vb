@@ -1,6 +1,6 @@
 Imports Xunit
 
-' Job 2: a syslog line turned into a filebeat event, and the rules ConvertToFilebeat rests on.
+' A syslog line turned into a filebeat event, and the rules ConvertToFilebeat rests on.
 Public Class ConvertToFilebeatTests
 
     Public Const TcpLine As String = "2021-04-20 14.05.09 fw01 <164>Apr 20 2021 14:05:09: %FTD-4-106023: Deny tcp src outside:203.0.113.5/51515 dst inside:10.0.0.10/443 by access-group ""OUTSIDE_IN"" [0x0, 0x0]"

@@ -5,7 +5,7 @@ Imports System.Text.Json.Nodes
 Imports Stubs
 Imports Xunit
 
-' Jobs 1, 3 and 4 against the Elasticsearch stand-in on 127.0.0.1, and the import's error paths.
+' The import, alias reuse and the sample event against the Elasticsearch stand-in on 127.0.0.1, and the error paths.
 Public Class ImportTests
 
     Private Shared ReadOnly TodaysIndex As String = "filebeat-7.12.0-" & Date.Now.Year & "-" & Date.Now.Month & "-" & Date.Now.Day
