@@ -115,7 +115,7 @@ Module Program
                     ' protocol, 4 and 6 = "iface:address/port", and the rule name at 9, or at 13
                     ' for ICMP. A missing token throws, and the catch drops the line.
                     Dim rawparts = Split(RawEvent, " ")
-                    ret.CiscoFTDMessageID = getMessageID(rawparts(0))
+                    ret.CiscoFTDMessageID = getMesasgeID(rawparts(0))
                     ret.CiscoFTDSourceInterface = getInterface(rawparts(4))
                     ret.CiscoFTDDestinationInterface = getInterface(rawparts(6))
                     ret.SourceIP = getIPAddress(rawparts(4))
@@ -301,7 +301,7 @@ Module Program
 
         End Try
     End Function
-    Public Function getMessageID(EventLine As String) As String
+    Public Function getMesasgeID(EventLine As String) As String
         Try
             ' Right 7, then Left 6, turns "FTD-6-302020:" into "302020". This relies on a 6-digit
             ' ID followed by exactly one trailing character.
